@@ -171,10 +171,13 @@ Friend NotInheritable Class WSDLGeneratedClassStub
             Dim expr As New CodeParameterDeclarationExpression(Me.EnsureThatTypeIsDefinedAndGetItsStubType(paramInfo.ParameterType), paramInfo.Name)
             expr.Direction = direction
             wsdlMethod.Parameters.Add(expr)
+            ' The stub is compiled as C#, which wants an Out parameter assigned before returning.
+            If direction = Global.System.CodeDom.FieldDirection.Out Then
+                wsdlMethod.Statements.Add(New CodeAssignStatement(New CodeArgumentReferenceExpression(paramInfo.Name), New CodeDefaultValueExpression(expr.Type)))
+            End If
         Next
 
-        ' The body only returns the default value, because the stub describes the signature and
-        ' nothing else.
+        ' The body only assigns defaults, because the stub describes the signature and nothing else.
         If methodInfo.ReturnType.FullName <> "System.Void" Then
             wsdlMethod.Statements.Add(New CodeMethodReturnStatement(New CodeDefaultValueExpression(New CodeTypeReference(returnTypeFullName))))
         End If
