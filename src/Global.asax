@@ -1,0 +1,1 @@
+<%@ Application Inherits="CALNENIX.API.Wsdl.GlobalApplication" %>
