@@ -5,9 +5,10 @@ Imports Xunit
 
 Public Class DynamicWsdlGeneratorTests
 
-    Private Shared Function Request(ByVal path As String) As String
+    Private Shared Function Request(ByVal path As String, Optional ByRef response As HttpResponse = Nothing) As String
         Dim body As New StringWriter()
-        Dim context As New HttpContext(New HttpRequest("", "http://localhost:1175" & path, ""), New HttpResponse(body))
+        response = New HttpResponse(body)
+        Dim context As New HttpContext(New HttpRequest("", "http://localhost:1175" & path, ""), response)
         Call New DynamicWsdlGenerator().ProcessRequest(context)
         Return body.ToString()
     End Function
@@ -16,10 +17,12 @@ Public Class DynamicWsdlGeneratorTests
     Public Sub ServesTheWsdlOfAServiceRegisteredAtApplicationStart()
         Call New GlobalApplication().Application_Start(Nothing, EventArgs.Empty)
 
-        Dim wsdl As String = Request("/BogusWebService.wsdl")
+        Dim response As HttpResponse = Nothing
+        Dim wsdl As String = Request("/BogusWebService.wsdl", response)
 
         Assert.StartsWith("<wsdl:definitions", wsdl)
         Assert.Contains("location=""http://localhost:1175/BogusWebService.asmx""", wsdl)
+        Assert.Equal("utf-8", response.ContentEncoding.WebName)
     End Sub
 
     <Fact>

@@ -36,7 +36,7 @@ Public NotInheritable Class DynamicWsdlGenerator
                 Throw New ApplicationException("The URL must contain the name of the service and "".WSDL"" extension. For instance, if we use service MyService1, the URL should contain MyServer1.WSDL")
             End If
 
-            Dim inputLocation As String = context.Request.RawUrl.Substring(0, context.Request.RawUrl.LastIndexOf(".WSDL", StringComparison.CurrentCultureIgnoreCase))
+            Dim inputLocation As String = context.Request.RawUrl.Substring(0, wsdlNameMatch.Index + wsdlNameMatch.Length)
             inputLocation = inputLocation & ".asmx"
 
             inputLocation = WsdlGenerationSettings.BaseUri & inputLocation
@@ -51,14 +51,16 @@ Public NotInheritable Class DynamicWsdlGenerator
 
             Dim wsdlDescription As String = WsdlGenerationHelper.GenerateWsdlForService(wsDefinition, inputLocation)
 
-            context.Response.ContentEncoding = System.Text.Encoding.UTF32
+            context.Response.ContentEncoding = System.Text.Encoding.UTF8
             context.Response.ContentType = "text/xml"
 
             context.Response.Write(wsdlDescription)
 
         Catch ex As Exception
 
-            ' Any failure is written as the bare message text, and the status code is not set.
+            ' Any failure is written as the bare message text, as plain text with status 500.
+            context.Response.StatusCode = 500
+            context.Response.ContentType = "text/plain"
             context.Response.ContentEncoding = System.Text.Encoding.UTF8
             context.Response.Write(ex.Message)
 
