@@ -94,11 +94,11 @@ Friend NotInheritable Class CodeGenerationUtility
         DefineProperty(validationIssue, "Reference", "System.String")
         wsdlTypes.Types.Add(validationIssue)
 
-        Dim validationCode As CodeTypeDeclaration = New CodeTypeDeclaration("CodeEntry")
-        DefineClassXmlAttributes(validationCode)
-        DefineProperty(validationCode, "Code", "System.String")
-        DefineProperty(validationCode, "Description", "System.String")
-        wsdlTypes.Types.Add(validationCode)
+        Dim codeEntry As CodeTypeDeclaration = New CodeTypeDeclaration("CodeEntry")
+        DefineClassXmlAttributes(codeEntry)
+        DefineProperty(codeEntry, "Code", "System.String")
+        DefineProperty(codeEntry, "Description", "System.String")
+        wsdlTypes.Types.Add(codeEntry)
 
         Dim code As CodeTypeDeclaration = New CodeTypeDeclaration("Code")
         DefineClassXmlAttributes(code)
@@ -173,22 +173,22 @@ Friend NotInheritable Class CodeGenerationUtility
     ''' AddNew fails here rather than producing an empty stub.
     ''' </summary>
     Public Shared Function FetchBusinessObjectInterfaceType(ByVal businessObjectCollectionType As Type) As Type
-        Dim dlmAddNewMethod As MethodInfo = businessObjectCollectionType.GetMethod("AddNew", System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
+        Dim addNewMethod As MethodInfo = businessObjectCollectionType.GetMethod("AddNew", System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance)
 
-        If dlmAddNewMethod Is Nothing Then
+        If addNewMethod Is Nothing Then
             Throw New NotSupportedException("The business object collection " & businessObjectCollectionType.FullName & " does not support the AddNew method, which is required to fetch the type of the child collection item.")
         End If
 
-        Return dlmAddNewMethod.ReturnType
+        Return addNewMethod.ReturnType
     End Function
 
     Public Shared Function FetchBusinessObjectName(ByVal businessObjectCollectionType As Type) As String
-        Dim dlmRv As String = FetchBusinessObjectInterfaceType(businessObjectCollectionType).Name
+        Dim result As String = FetchBusinessObjectInterfaceType(businessObjectCollectionType).Name
 
         'Also strip the I if it is there (interfaces are named beginning with I, e.g., ISalesLineBOColl)
-        If dlmRv.StartsWith("I") Then dlmRv = dlmRv.Substring(1)
+        If result.StartsWith("I") Then result = result.Substring(1)
 
-        Return dlmRv
+        Return result
     End Function
 
     Public Shared Function GetBusinessObjectCollectionName(ByVal businessObjectCollection As IBusinessObjectCollection)
@@ -211,14 +211,14 @@ Friend NotInheritable Class CodeGenerationUtility
             periodLocation = periodLocation + 1
         End If
 
-        Dim dlmRv As String = fullBusinessObjectCollectionName.Substring(periodLocation)
+        Dim result As String = fullBusinessObjectCollectionName.Substring(periodLocation)
 
         'Also strip the I if it is there (interfaces are named beginning with I, e.g., ISalesLineBOColl)
-        If dlmRv.StartsWith("I") And Char.IsUpper(dlmRv(1)) Then
-            dlmRv = dlmRv.Substring(1)
+        If result.StartsWith("I") And Char.IsUpper(result(1)) Then
+            result = result.Substring(1)
         End If
 
-        Return dlmRv
+        Return result
     End Function
 
 
@@ -230,12 +230,12 @@ Friend NotInheritable Class CodeGenerationUtility
     ''' </summary>
     Public Shared Sub GenerateBusinessObjectStub(ByVal businessObjectCollection As IBusinessObjectCollection, ByVal wsdlTypes As CodeNamespace)
 
-        Dim boBOName As String = FetchBusinessObjectName(businessObjectCollection.GetType())
+        Dim boName As String = FetchBusinessObjectName(businessObjectCollection.GetType())
 
         '-----------------------------------------------------------------------------
         'Declare the type for the child item.
 
-        Dim boDeclaration As New CodeTypeDeclaration(boBOName)
+        Dim boDeclaration As New CodeTypeDeclaration(boName)
 
         DefineClassXmlAttributes(boDeclaration)
 
@@ -299,7 +299,7 @@ Friend NotInheritable Class CodeGenerationUtility
         boDeclaration.BaseTypes.Add("BusinessObjectCollection")
 
         'Add the items to the collection
-        DefineProperty(boDeclaration, "Item", boBOName & "[]")
+        DefineProperty(boDeclaration, "Item", boName & "[]")
 
         wsdlTypes.Types.Add(boDeclaration)
 
@@ -311,22 +311,22 @@ Friend NotInheritable Class CodeGenerationUtility
     ''' </summary>
     Public Shared Function CreateOrGetInteroperabilityNamespace(ByVal compileUnit As CodeCompileUnit) As CodeNamespace
 
-        Dim dlmRv As CodeNamespace = Nothing
+        Dim result As CodeNamespace = Nothing
         For Each item As CodeNamespace In compileUnit.Namespaces
 
             If item.Name = "CALNENIX.API.Interoperability" Then
-                dlmRv = item
+                result = item
                 Exit For
             End If
 
         Next
 
-        If dlmRv Is Nothing Then
-            dlmRv = New CodeNamespace("CALNENIX.API.Interoperability")
-            compileUnit.Namespaces.Add(dlmRv)
+        If result Is Nothing Then
+            result = New CodeNamespace("CALNENIX.API.Interoperability")
+            compileUnit.Namespaces.Add(result)
         End If
 
-        Return dlmRv
+        Return result
 
     End Function
 

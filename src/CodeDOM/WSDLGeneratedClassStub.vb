@@ -118,19 +118,19 @@ Friend NotInheritable Class WSDLGeneratedClassStub
         ))
 
         ' Ditto for web service binding
-        Dim bbattributes() As WebServiceBindingAttribute
-        bbattributes = CType(webServiceDefinition.GetCustomAttributes(GetType(WebServiceBindingAttribute), True), WebServiceBindingAttribute())
+        Dim bindingAttributes() As WebServiceBindingAttribute
+        bindingAttributes = CType(webServiceDefinition.GetCustomAttributes(GetType(WebServiceBindingAttribute), True), WebServiceBindingAttribute())
         ' The binding attribute is optional. Only the first one is copied when several are
         ' present.
-        If bbattributes.Length > 0 Then
+        If bindingAttributes.Length > 0 Then
             Me.WebServiceClassDeclaration.CustomAttributes.Add(New CodeAttributeDeclaration( _
              "System.Web.Services.WebServiceBindingAttribute", _
              New CodeAttributeArgument() _
              { _
-              New CodeAttributeArgument("Name", New CodePrimitiveExpression(bbattributes(0).Name)), _
-              New CodeAttributeArgument("Namespace", New CodePrimitiveExpression(bbattributes(0).Namespace)), _
-              New CodeAttributeArgument("Location", New CodePrimitiveExpression(bbattributes(0).Location)), _
-              New CodeAttributeArgument("ConformsTo", New CodeTypeReferenceExpression("System.Web.Services.WsiProfiles." & bbattributes(0).ConformsTo.ToString())) _
+              New CodeAttributeArgument("Name", New CodePrimitiveExpression(bindingAttributes(0).Name)), _
+              New CodeAttributeArgument("Namespace", New CodePrimitiveExpression(bindingAttributes(0).Namespace)), _
+              New CodeAttributeArgument("Location", New CodePrimitiveExpression(bindingAttributes(0).Location)), _
+              New CodeAttributeArgument("ConformsTo", New CodeTypeReferenceExpression("System.Web.Services.WsiProfiles." & bindingAttributes(0).ConformsTo.ToString())) _
              } _
             ))
         End If
