@@ -39,9 +39,7 @@ Friend NotInheritable Class WSDLGeneratedClassStub
 
             'If it's a web method, convert it to WSDL, otherwise ignore it
             If m.GetCustomAttributes(GetType(WebMethodAttribute), True).Length > 0 Then
-                If m.GetCustomAttributes(GetType(WebMethodAttribute), True) IsNot Nothing Then
-                    Me.WebServiceClassDeclaration.Members.Add(Me.GenerateMethod(m))
-                End If
+                Me.WebServiceClassDeclaration.Members.Add(Me.GenerateMethod(m))
             End If
 
         Next
@@ -155,15 +153,15 @@ Friend NotInheritable Class WSDLGeneratedClassStub
 
         wsdlMethod.ReturnType = New CodeTypeReference(returnTypeFullName)
         For Each paramInfo As ParameterInfo In methodInfo.GetParameters
-            Dim direction As System.CodeDom.FieldDirection = Global.System.CodeDom.FieldDirection.In
+            Dim direction As FieldDirection = FieldDirection.In
             Dim paramType As String = paramInfo.ParameterType.FullName
             ' ByRef parameter types end in "&" in reflection names. IsOut separates Out from Ref.
             If paramType.EndsWith("&") Then
                 paramType = paramType.Substring(0, paramType.Length - 1)
                 If paramInfo.IsOut Then
-                    direction = Global.System.CodeDom.FieldDirection.Out
+                    direction = FieldDirection.Out
                 Else
-                    direction = Global.System.CodeDom.FieldDirection.Ref
+                    direction = FieldDirection.Ref
                 End If
             End If
 
@@ -172,7 +170,7 @@ Friend NotInheritable Class WSDLGeneratedClassStub
             expr.Direction = direction
             wsdlMethod.Parameters.Add(expr)
             ' The stub is compiled as C#, which wants an Out parameter assigned before returning.
-            If direction = Global.System.CodeDom.FieldDirection.Out Then
+            If direction = FieldDirection.Out Then
                 wsdlMethod.Statements.Add(New CodeAssignStatement(New CodeArgumentReferenceExpression(paramInfo.Name), New CodeDefaultValueExpression(expr.Type)))
             End If
         Next
