@@ -40,7 +40,7 @@ Public Class WsdlGenerationTests
     <Fact>
     Public Sub WsdlOfBogusWebService()
         Dim text As String = WsdlGenerationHelper.GenerateWsdlForService(GetType(BogusWebService), "http://localhost:1175/BogusWebService.asmx")
-        ' No XML declaration: the handler answers in UTF-32, which a declared "utf-16" would contradict.
+        ' No XML declaration: the handler answers in UTF-8, which a declared "utf-16" would contradict.
         Assert.StartsWith("<wsdl:definitions", text)
         Dim wsdl As XDocument = XDocument.Parse(text)
 
